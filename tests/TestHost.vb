@@ -59,8 +59,12 @@ Public Module TestHost
         Return New Selection(masterId, SelectionTypeId.File, label)
     End Function
 
+    Public Function ClipboardFiles() As List(Of String)
+        Return If(Clipboard.ContainsFileDropList, Clipboard.GetFileDropList.Cast(Of String).ToList, New List(Of String))
+    End Function
+
     Public Function ClipboardNames() As String()
-        Return Clipboard.GetFileDropList.Cast(Of String).Select(Function(p) Path.GetFileName(p)).OrderBy(Function(n) n).ToArray
+        Return ClipboardFiles.Select(Function(p) Path.GetFileName(p)).OrderBy(Function(n) n).ToArray
     End Function
 End Module
 
