@@ -506,8 +506,8 @@ Public Class Main
                 End If
 
                 ' Keeps only associations whose parent passed the parent conditions, matched
-                ' by Id.
-                RelAssocs.RemoveAll(Function(d) Not SDParents.Any(Function(p) p.Key.ID = d.ParFile.Id))
+                ' by master id.
+                RelAssocs.RemoveAll(Function(d) Not SDParents.Any(Function(p) CType(p.Key.Ent, File).MasterId = d.ParFile.MasterId))
                 ent2.AddRange((From d In RelAssocs Select d.CldFile).ToArray)
                 Dim dVizs = EF.Vault.Common.Performance.ValidatePropertyConditions(dordaToLoader.VaultUtils, ent2.ToArray, SDC.SDPropertyConditionLists, True)
                 Dim dFiles = (From d In dVizs.Keys Select CType(d.Ent, File)).ToArray
@@ -624,7 +624,7 @@ Public Class Main
             End If
         End If
 
-        RelationshipAssocs.RemoveAll(Function(d) Not SecDocParentsBySecDoc.Any(Function(p) p.Key.ID = d.ParFile.Id))
+        RelationshipAssocs.RemoveAll(Function(d) Not SecDocParentsBySecDoc.Any(Function(p) CType(p.Key.Ent, File).MasterId = d.ParFile.MasterId))
 
         ' Result
         If activeOnly Then RelationshipAssocs.RemoveAll(Function(dvz) Not fls.Any(Function(fl) fl.Id = dvz.ParFile.Id))

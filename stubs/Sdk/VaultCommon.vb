@@ -76,9 +76,9 @@ Namespace dordaTo.Vault.Common
                 Function(c) String.Equals(GetPropertyValue(ent, c.Name), c.Value, StringComparison.OrdinalIgnoreCase)))
         End Function
 
-        ''' <summary>The files whose visualization (and, if asked, attachment) the secondary document is.</summary>
-        Public Function GetParentsBySecDoc(secDoc As File, includeAttachments As Boolean) As List(Of File)
-            Return Data.ParentsOf(secDoc, "DesignVisualization", If(includeAttachments, "Attachment", ""))
+        ''' <summary>The files whose visualization or attachment the secondary document is; with latestOnly, just latest versions.</summary>
+        Public Function GetParentsBySecDoc(secDoc As File, latestOnly As Boolean) As List(Of File)
+            Return Data.ParentsOf(secDoc, "DesignVisualization", "Attachment").Where(Function(p) Not latestOnly OrElse Data.Latest(p.MasterId) Is p).ToList
         End Function
 
         Public Function GetItemFileIds(itemId As Long) As List(Of Long)
