@@ -48,7 +48,7 @@ Public Class OutputTests
 
     <Test>
     Public Sub J7_Rename_UnderTargetWithSchemaNameAndVaultFolders()
-        Dim target = Path.Combine(TestHost.PlugInFolder, "renamed", Guid.NewGuid.ToString("N"))
+        Dim target = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "sdm-tests", Guid.NewGuid.ToString("N"))
         Dim sdc = TestHost.Collector("Rename")
         sdc.Recurce = True
         sdc.SDNamers.Add(New SDNamer With {.NSchema = "{Part Number}-{Revision}", .Target = target, .DFStruct = True})
@@ -57,6 +57,7 @@ Public Class OutputTests
         Assert.That(TestHost.ClipboardFiles, [Is].EquivalentTo(expected))
         Assert.That(expected.All(Function(p) IO.File.Exists(p)))
         Assert.That(shown(0), Does.Contain("3 found." & Environment.NewLine & "Download folder: " & target))
+        Directory.Delete(target, True)
     End Sub
 
     <Test>
