@@ -51,11 +51,9 @@ Namespace Autodesk.Connectivity.Explorer.Extensibility
 
     Public Class CommandSite
         Public Sub New(id As String, label As String)
-            Me.Id = id
             Me.Label = label
         End Sub
 
-        Public ReadOnly Property Id As String
         Public ReadOnly Property Label As String
         Public Property Location As CommandSiteLocation
         Public ReadOnly Property CommandItems As New List(Of CommandItem)
@@ -85,11 +83,9 @@ Namespace Autodesk.Connectivity.Explorer.Extensibility
 
     Public Class CommandItem
         Public Sub New(id As String, label As String)
-            Me.Id = id
             Me.Label = label
         End Sub
 
-        Public ReadOnly Property Id As String
         Public ReadOnly Property Label As String
         Public Property Description As String
         Public Property Hint As String
@@ -128,13 +124,11 @@ Namespace Autodesk.Connectivity.Explorer.Extensibility
 
     Public Class DetailPaneTab
         Public Sub New(id As String, label As String, selectionType As SelectionTypeId, controlType As Type)
-            Me.Id = id
             Me.Label = label
             Me.SelectionType = selectionType
             Me.ControlType = controlType
         End Sub
 
-        Public ReadOnly Property Id As String
         Public ReadOnly Property Label As String
         Public ReadOnly Property SelectionType As SelectionTypeId
         Public ReadOnly Property ControlType As Type
