@@ -43,23 +43,24 @@ Public Class ExplorerForm
         Text = "Vault Explorer"
         Size = New Size(1000, 700)
         Dim columns = {"Name", "Part Number", "Revision", "Title", "Number"}.Select(Function(c) New Column With {.Name = c, .Width = 120}).ToList
-        files = NewList(columns, VaultEntityType.File)
-        items = NewList(columns, VaultEntityType.Item)
-        items.AddItems(loader.VaultUtils.Connection.WebServiceManager.ItemService.GetAllItems)
+        Dim allItems = loader.VaultUtils.Connection.WebServiceManager.ItemService.GetAllItems
+        Dim allFolders = Me.AllFolders
+        Dim latest = docs.GetLatestFilesByFolderIds(allFolders.Select(Function(f) f.Id).ToArray, False).SelectMany(Function(fa) fa.Files).ToArray
+        files = NewList(columns, VaultEntityType.File, {})
+        items = NewList(columns, VaultEntityType.Item, allItems)
 
         Dim browse As New System.Windows.Forms.TabControl With {.Dock = DockStyle.Fill}
         browse.TabPages.Add(HostPage("Files", files))
         browse.TabPages.Add(HostPage("Items", items))
-        Dim latest = docs.GetLatestFilesByFolderIds(AllFolders.Select(Function(f) f.Id).ToArray, False).SelectMany(Function(fa) fa.Files).ToArray
-        Dim efFiles = NewList(columns, VaultEntityType.File)
-        efFiles.AddItems(latest)
-        browse.TabPages.Add(HostPage("File lists", New dordaTo.EF.Vault.Common.TabControl(loader.PlugInDllLocalPath, loader.PlugInConfigFileCentralPath, New dordaTo.EF.Vault.Common.TabPage("Vault files", efFiles))))
-        Dim miscFiles = NewList(columns, VaultEntityType.File)
-        miscFiles.AddItems(latest)
-        Dim miscItems = NewList(columns, VaultEntityType.Item)
-        miscItems.AddItems(loader.VaultUtils.Connection.WebServiceManager.ItemService.GetAllItems)
-        browse.TabPages.Add(HostPage("Entity lists", New dordaTo.EF.Vault.Common.Misc.TabControl(loader.PlugInDllLocalPath, loader.PlugInConfigFileCentralPath,
-            New dordaTo.EF.Vault.Common.Misc.TabPage("Files", VaultEntityType.File, miscFiles), New dordaTo.EF.Vault.Common.Misc.TabPage("Items", VaultEntityType.Item, miscItems))))
+        ' The EF views are made once the window is shown, when the plug-ins' menus on them lay out.
+        AddHandler Shown,
+            Sub()
+                browse.TabPages.Add(HostPage("File lists", New dordaTo.EF.Vault.Common.TabControl(loader.PlugInDllLocalPath, loader.PlugInConfigFileCentralPath,
+                    New dordaTo.EF.Vault.Common.TabPage("Vault files", NewList(columns, VaultEntityType.File, latest)))))
+                browse.TabPages.Add(HostPage("Entity lists", New dordaTo.EF.Vault.Common.Misc.TabControl(loader.PlugInDllLocalPath, loader.PlugInConfigFileCentralPath,
+                    New dordaTo.EF.Vault.Common.Misc.TabPage("Files", VaultEntityType.File, NewList(columns, VaultEntityType.File, latest)),
+                    New dordaTo.EF.Vault.Common.Misc.TabPage("Items", VaultEntityType.Item, NewList(columns, VaultEntityType.Item, allItems)))))
+            End Sub
 
         Dim right As New SplitContainer With {.Dock = DockStyle.Fill, .Orientation = Orientation.Horizontal}
         right.Panel1.Controls.Add(browse)
@@ -71,7 +72,7 @@ Public Class ExplorerForm
         main.SplitterDistance = 220
         right.SplitterDistance = 300
 
-        For Each f In AllFolders()
+        For Each f In allFolders
             Dim parent = FindNode(folders.Nodes, f.ParId)
             Dim node As New TreeNode(f.FullName) With {.Tag = f}
             If parent Is Nothing Then folders.Nodes.Add(node) Else parent.Nodes.Add(node)
@@ -106,8 +107,10 @@ Public Class ExplorerForm
         Return Nothing
     End Function
 
-    Private Function NewList(columns As List(Of Column), type As VaultEntityType) As dordaTo.EF.Vault.Common.ListView
-        Return New dordaTo.EF.Vault.Common.ListView(loader.VaultUtils, columns, type, 500, New dordaTo.Common.Settings.Extension With {.Extension = "dwf"}, ";", True)
+    Private Function NewList(columns As List(Of Column), type As VaultEntityType, ents As Object()) As dordaTo.EF.Vault.Common.ListView
+        Dim list As New dordaTo.EF.Vault.Common.ListView(loader.VaultUtils, columns, type, 500, New dordaTo.Common.Settings.Extension With {.Extension = "dwf"}, ";", True)
+        list.AddItems(ents)
+        Return list
     End Function
 
     Private Function HostPage(text As String, content As Control) As System.Windows.Forms.TabPage
