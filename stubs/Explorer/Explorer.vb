@@ -84,7 +84,7 @@ Public Class ExplorerForm
                 If e.Button <> MouseButtons.Right Then Exit Sub
                 folders.SelectedNode = e.Node
                 Dim menu As New ContextMenuStrip
-                FillMenu(menu, {New Selection(CType(e.Node.Tag, Folder).Id, SelectionTypeId.Folder, e.Node.Text)})
+                FillMenu(menu, {New Selection(CType(e.Node.Tag, Folder).Id, SelectionTypeId.Folder, e.Node.Text.Split("/"c).Last)})
                 menu.Show(folders, e.Location)
             End Sub
         AddHandler files.SelectedIndexChanged, Sub() SelectionChanged(files)
@@ -129,7 +129,7 @@ Public Class ExplorerForm
     Private Shared Function ToSelection(row As ListViewItem) As ISelection
         Dim ent = CType(row.Tag, VaultEntity).Ent
         If TypeOf ent Is File Then Return New Selection(ent.MasterId, SelectionTypeId.File, ent.Name)
-        Return New Selection(ent.Id, SelectionTypeId.Item, row.Text)
+        Return New Selection(ent.Id, SelectionTypeId.Item, CType(row.Tag, VaultEntity).VaultFullName)
     End Function
 
     ''' <summary>Fills the menu with the commands of the sites registered for the selection's entity type, each run on the selection.</summary>
