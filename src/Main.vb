@@ -30,6 +30,8 @@ Public Class Main
     Private currentEnvironment As SelectionTypeId = Nothing
     Private PlugInCommands As New List(Of CommandItem)
     Private PlugIns As New List(Of Object)
+    ' The File each renamed path came from, by upper-case path.
+    Private SecDocsRenamed As New Dictionary(Of String, File)
     Public Shared Settings As New Settings
 
     Public Event OnListViewCreate(ByRef _lstView As dordaTo.EF.Vault.Common.ListView, ByVal BeforeOrAfter As BeforeOrAfter)
@@ -105,7 +107,10 @@ Public Class Main
             ' case.
             If commandSite.Location.EntityClassId.ToUpper = sel.ToString.ToUpper Then sels.Add(dordaTo.Vault.Common.Utils.ConvertEntity(sel))
         Next
-        If sels.Count = 0 Then Exit Sub
+        If sels.Count = 0 Then
+            cmdItem.Image.Dispose()
+            Exit Sub
+        End If
         cmdItem.NavigationTypes = sels.ToArray
         cmdItem.ToolbarPaintStyle = CType(2, PaintStyle)
         AddHandler cmdItem.Execute, AddressOf CopySecDocs
@@ -211,7 +216,8 @@ Public Class Main
     ''' <summary>
     ''' Loops over a copy because secDocsPhysical is changed inside the loop. Each moved path is
     ''' removed from the list, case-insensitively, and its new path is added at the end, so the
-    ''' list order changes. Each namer runs over the paths as they were before renaming began.
+    ''' list order changes. Each namer runs over the paths as they were before renaming began,
+    ''' skipping those an earlier namer has already moved.
     ''' </summary>
     Public Sub SDRename(ByRef secDocsPhysical As List(Of String), ByVal SDNamers As List(Of SDNamer), ByVal ents() As File)
 
@@ -222,10 +228,12 @@ Public Class Main
             For Each SDCNamer In SDNamers
                 For Each sdp In secDocsPhysClone
                     If Not dordaTo.Common.Misc.ValidateExtentionCondition(SDCNamer.SDExtensions, sdp) Then Continue For
+                    If Not secDocsPhysical.Contains(sdp) Then Continue For
 
-                    ' Matches a downloaded path to its File by name, ignoring case. First
-                    ' throws if no File in ents has that name, and that ends the whole run.
-                    Dim viz = ents.First(Function(f) f.Name.ToUpper = IO.Path.GetFileName(sdp).ToUpper)
+                    ' Matches a downloaded path to its File by name, ignoring case, and a path
+                    ' renamed by an earlier call to the File it was renamed from.
+                    Dim viz = ents.FirstOrDefault(Function(f) f.Name.ToUpper = IO.Path.GetFileName(sdp).ToUpper)
+                    If viz Is Nothing Then viz = SecDocsRenamed(sdp.ToUpper)
 
                     Dim SecDocParentsBySecDoc = dordaToLoader.VaultUtils.GetParentsBySecDoc(viz, False)
                     If SecDocParentsBySecDoc.Any Then
@@ -252,6 +260,7 @@ Public Class Main
                             Dim targetPath As String = dordaTo.EF.Vault.Common.Utils.GetFileNameByNameSchema(dordaToLoader.VaultUtils, SDCNamer.NSchema, vaultParent, vaultBomEnt, TargetFolder)
 
                             dordaTo.Common.Misc.MoveFileToTargetFolder(vaultParent, targetPath)
+                            SecDocsRenamed(targetPath.ToUpper) = viz
 
                             secDocsPhysical.RemoveAll(Function(s) s.ToUpper = vaultParent.ToUpper)
                             secDocsPhysical.Add(targetPath)
@@ -510,9 +519,9 @@ Public Class Main
                 RelAssocs.RemoveAll(Function(d) Not SDParents.Any(Function(p) CType(p.Key.Ent, File).MasterId = d.ParFile.MasterId))
                 ent2.AddRange((From d In RelAssocs Select d.CldFile).ToArray)
                 Dim dVizs = EF.Vault.Common.Performance.ValidatePropertyConditions(dordaToLoader.VaultUtils, ent2.ToArray, SDC.SDPropertyConditionLists, True)
-                Dim dFiles = (From d In dVizs.Keys Select CType(d.Ent, File)).ToArray
+                Dim dFiles = (From d In dVizs.Keys Select CType(d.Ent, File)).ToList
 
-                RaiseEvent OnSecDocCollectFileRecurce(SDC, dFiles.ToList, FR, BeforeOrAfter.After)
+                RaiseEvent OnSecDocCollectFileRecurce(SDC, dFiles, FR, BeforeOrAfter.After)
                 secDocs.AddRange(dFiles)
             Next
             RaiseEvent OnSecDocCollectFileRecurcePost(SDC, ents, secDocs)
@@ -725,9 +734,13 @@ Public Class Main
                                               ' Set to File so Recurce follows file relations.
                                               ' Nothing is passed as the selection, so the zip is
                                               ' named after the first file.
-                                              currentEnvironment = SelectionTypeId.File
-                                              Dim viz = GetSecDocs((From ent In refx Select CType(ent.Ent, File)).ToArray, sdc, True)
-                                              DownloadSecDocs(viz.ToArray, sdc, Nothing)
+                                              Try
+                                                  currentEnvironment = SelectionTypeId.File
+                                                  Dim viz = GetSecDocs((From ent In refx Select CType(ent.Ent, File)).ToArray, sdc, True)
+                                                  DownloadSecDocs(viz.ToArray, sdc, Nothing)
+                                              Catch ex As Exception
+                                                  Autodesk.DataManagement.Client.Framework.Forms.Library.ShowError(ex, ToString)
+                                              End Try
                                           End Sub
 
             mainMenuItem.DropDownItems.Add(subMenuItem)
@@ -762,9 +775,13 @@ Public Class Main
                                                       Next
                                                   End If
 
-                                                  currentEnvironment = SelectionTypeId.Item
-                                                  Dim viz = GetSecDocs((From ent In refx Select CType(ent.Ent, Item)).ToArray, sdc, True)
-                                                  DownloadSecDocs(viz.ToArray, sdc, Nothing)
+                                                  Try
+                                                      currentEnvironment = SelectionTypeId.Item
+                                                      Dim viz = GetSecDocs((From ent In refx Select CType(ent.Ent, Item)).ToArray, sdc, True)
+                                                      DownloadSecDocs(viz.ToArray, sdc, Nothing)
+                                                  Catch ex As Exception
+                                                      Autodesk.DataManagement.Client.Framework.Forms.Library.ShowError(ex, ToString)
+                                                  End Try
                                               End Sub
 
                 mainMenuItem.DropDownItems.Add(subMenuItem)
@@ -821,8 +838,12 @@ Public Class Main
                                                   ' The node is read at click time, and its Tag must
                                                   ' hold a File. The context menu is used as it is, so
                                                   ' it must already exist.
-                                                  Dim viz = GetSecDocs({CType(tv.SelectedNode.Tag, File)}, sdc, True)
-                                                  DownloadSecDocs(viz.ToArray, sdc, Nothing)
+                                                  Try
+                                                      Dim viz = GetSecDocs({CType(tv.SelectedNode.Tag, File)}, sdc, True)
+                                                      DownloadSecDocs(viz.ToArray, sdc, Nothing)
+                                                  Catch ex As Exception
+                                                      Autodesk.DataManagement.Client.Framework.Forms.Library.ShowError(ex, ToString)
+                                                  End Try
                                               End Sub
 
                 mainMenuItem.DropDownItems.Add(subMenuItem)
@@ -871,8 +892,12 @@ Public Class Main
                 Dim subMenuItem As New ToolStripMenuItem(sdc.DisplayName) With {.Image = Image.FromFile(IO.Path.Combine(dordaToLoader.PlugInConfigFileCentralPath, sdc.IconName))}
                 AddHandler subMenuItem.Click, Sub(sender As Object, e As EventArgs)
                                                   currentEnvironment = SelectionTypeId.Item
-                                                  Dim viz = GetSecDocs({CType(tv.SelectedNode.Tag, Item)}, sdc, True)
-                                                  DownloadSecDocs(viz.ToArray, sdc, Nothing)
+                                                  Try
+                                                      Dim viz = GetSecDocs({CType(tv.SelectedNode.Tag, Item)}, sdc, True)
+                                                      DownloadSecDocs(viz.ToArray, sdc, Nothing)
+                                                  Catch ex As Exception
+                                                      Autodesk.DataManagement.Client.Framework.Forms.Library.ShowError(ex, ToString)
+                                                  End Try
                                               End Sub
 
                 mainMenuItem.DropDownItems.Add(subMenuItem)

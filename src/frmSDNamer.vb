@@ -150,7 +150,7 @@ Public Class frmSDNamer
                     s.OpenTarget = SDNamer.OpenTarget
 
                     For Each ctl In GroupBox.Controls
-                        If CType(ctl, CheckBox).Checked Then
+                        If CType(ctl, CheckBox).Checked AndAlso Not s.SDExtensions.Any(Function(x) x.Extension = ctl.Text) Then
                             s.SDExtensions.Add(New Extension With {.Extension = ctl.Text})
                         End If
                     Next

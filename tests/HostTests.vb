@@ -105,6 +105,16 @@ Public Class HostTests
         misc.SelectedIndex = 1
         miscItems.Items(0).Selected = True
         Assert.That(Click(miscItems.MainMenu, "All"), [Is].EqualTo({"Frame.pdf"}))
+        Dim content = Path.Combine(TestHost.PlugInFolder, "SampleVault", "content", "132")
+        IO.File.Move(content, content & ".moved")
+        Try
+            Using answers As New Answers
+                efFiles.MainMenu.Items.OfType(Of ToolStripMenuItem).Single(Function(m) m.Text = "Secondary Documents").DropDownItems(1).PerformClick()
+                Assert.That(answers.Shown.Single, Does.EndWith(": Some or all files failed download"))
+            End Using
+        Finally
+            IO.File.Move(content & ".moved", content)
+        End Try
         host.Close()
     End Sub
 

@@ -52,6 +52,7 @@ Public Class OutputTests
         Dim sdc = TestHost.Collector("Rename")
         sdc.Recurce = True
         sdc.SDNamers.Add(New SDNamer With {.NSchema = "{Part Number}-{Revision}", .Target = target, .DFStruct = True})
+        sdc.SDNamers.Add(New SDNamer With {.Target = Path.Combine(target, "second")})
         Dim shown = Run(sdc)
         Dim expected = {"Designs/FR-100-B.pdf", "Designs/FR-100-D-B.pdf", "Designs/Parts/BR-200-A.pdf"}.Select(Function(p) Path.Combine(target, p))
         Assert.That(TestHost.ClipboardFiles, [Is].EquivalentTo(expected))
@@ -67,6 +68,8 @@ Public Class OutputTests
         sdc.IncludeAttachments = True
         sdc.SDPropertyConditionLists = TestHost.Conditions("File Extension", "pdf")
         sdc.SDPropertyConditionLists.AddRange(TestHost.Conditions("File Extension", "txt"))
+        sdc.SDNamers.Add(New SDNamer With {.NSchema = "{Part Number}"})
+        sdc.SDNamers(0).SDExtensions.Add(New Extension With {.Extension = "pdf"})
         Dim loader = TestHost.Start(sdc)
         Dim central As New LSettings, local As New LSettings
         central.SDNamers.Add(New SDNamer With {.Name = "EXPORT", .Prefix = "central-"})
@@ -96,14 +99,14 @@ Public Class OutputTests
         Assert.That(setups, [Is].EqualTo("Export,Other"))
         Assert.That(formats, [Is].EqualTo("pdf=True,txt=False"))
         Assert.That(preview, [Is].EqualTo("user-Frame-Notes_x"))
-        Assert.That(TestHost.ClipboardNames, [Is].EqualTo({"user-Frame_x.pdf"}))
+        Assert.That(TestHost.ClipboardNames, [Is].EqualTo({"user-FR-100_x.pdf"}))
         Assert.That(SettingsBase.DeserializeFromXML(Of LSettings)(localFile).SDNamers.Single.Suffix, [Is].EqualTo("_x"))
 
         Using answers As New Answers(New Action(Of Form)(Sub(f) CType(f.Controls.Find("cmdCancel", True)(0), Button).PerformClick()))
             TestHost.Run(loader, "Ask", TestHost.FileSel(100, "Frame.iam"))
             Assert.That(answers.Shown, [Is].Empty)
         End Using
-        Assert.That(TestHost.ClipboardNames, [Is].EqualTo({"user-Frame_x.pdf"}))
+        Assert.That(TestHost.ClipboardNames, [Is].EqualTo({"user-FR-100_x.pdf"}))
     End Sub
 
     <Test>
