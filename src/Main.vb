@@ -112,7 +112,7 @@ Public Class Main
             Exit Sub
         End If
         cmdItem.NavigationTypes = sels.ToArray
-        cmdItem.ToolbarPaintStyle = CType(2, PaintStyle)
+        cmdItem.ToolbarPaintStyle = PaintStyle.TextAndGlyph
         AddHandler cmdItem.Execute, AddressOf CopySecDocs
         PlugInCommands.Add(cmdItem)
         commandSite.AddCommand(cmdItem)
@@ -421,9 +421,9 @@ Public Class Main
         Dim fas As New AcquireFilesSettings(dordaToLoader.VaultUtils.Connection, True)
         fas.LocalPath = New Autodesk.DataManagement.Client.Framework.Currency.FolderPathAbsolute(My.Computer.FileSystem.SpecialDirectories.Temp)
 
-        fas.OptionsResolution.SyncWithRemoteSiteSetting = CType(2, AcquireFilesSettings.SyncWithRemoteSite)
-        fas.OptionsResolution.OverwriteOption = CType(1, AcquireFilesSettings.AcquireFileResolutionOptions.OverwriteOptions)
-        fas.DefaultAcquisitionOption = CType(1, AcquireFilesSettings.AcquisitionOption)
+        fas.OptionsResolution.SyncWithRemoteSiteSetting = AcquireFilesSettings.SyncWithRemoteSite.Never
+        fas.OptionsResolution.OverwriteOption = AcquireFilesSettings.AcquireFileResolutionOptions.OverwriteOptions.ForceOverwriteAll
+        fas.DefaultAcquisitionOption = AcquireFilesSettings.AcquisitionOption.Download
 
         fas.OptionsRelationshipGathering.FileRelationshipSettings.IncludeChildren = False
         fas.OptionsRelationshipGathering.FileRelationshipSettings.IncludeLibraryContents = False
@@ -432,7 +432,7 @@ Public Class Main
         fas.OptionsRelationshipGathering.FileRelationshipSettings.RecurseChildren = False
         fas.OptionsRelationshipGathering.FileRelationshipSettings.RecurseParents = False
         fas.OptionsRelationshipGathering.FileRelationshipSettings.ReleaseBiased = False
-        fas.OptionsRelationshipGathering.FileRelationshipSettings.VersionGatheringOption = CType(0, VersionGatheringOption)
+        fas.OptionsRelationshipGathering.FileRelationshipSettings.VersionGatheringOption = VersionGatheringOption.Actual
 
         fas.AddEntityToAcquire(From f In fls Select New Autodesk.DataManagement.Client.Framework.Vault.Currency.Entities.FileIteration(dordaToLoader.VaultUtils.Connection, f))
         Dim FileAcquisitionResults = dordaToLoader.VaultUtils.Connection.FileManager.AcquireFiles(fas)
@@ -441,7 +441,7 @@ Public Class Main
             Throw New Exception(errorMsg)
         End If
 
-        If FileAcquisitionResults.FileResults.Any(Function(fr) fr.Status <> CType(1, FileAcquisitionResult.AcquisitionStatus)) Then
+        If FileAcquisitionResults.FileResults.Any(Function(fr) fr.Status <> FileAcquisitionResult.AcquisitionStatus.Success) Then
             Throw New Exception(errorMsg)
         End If
         Return FileAcquisitionResults.FileResults.ToList
@@ -488,7 +488,7 @@ Public Class Main
         If SDC.Recurce AndAlso currentEnvironment = SelectionTypeId.File Then
             RaiseEvent OnSecDocCollectFileRecurcePre(SDC, ents)
             For Each x In ents
-                Dim FR As New EF.Vault.Common.FileRelations(dordaToLoader.VaultUtils, x, CType(0, VersionGatheringOption), dordaToLoader.PlugInDllLocalPath, Nothing, Nothing)
+                Dim FR As New EF.Vault.Common.FileRelations(dordaToLoader.VaultUtils, x, VersionGatheringOption.Actual, dordaToLoader.PlugInDllLocalPath, Nothing, Nothing)
                 RaiseEvent OnSecDocCollectFileRecurce(SDC, Nothing, FR, BeforeOrAfter.Before)
 
                 Dim RelAssocs As New List(Of FileAssoc)
