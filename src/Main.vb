@@ -66,10 +66,8 @@ Public Class Main
 
             For Each entity In Settings.SDTab.EnableTabForEntitys
                 Dim sel = dordaTo.Vault.Common.Utils.ConvertEntity(entity)
-                Dim Viz As New SecDocTab
-                ' The SecDocTab instance only supplies the control type; the host creates the
-                ' controls.
-                Dim VaultTab As New DetailPaneTab(Guid.NewGuid.ToString, "Secondary Documents", sel, Viz.GetType)
+                ' Only the control type is handed over; the host creates the controls.
+                Dim VaultTab As New DetailPaneTab(Guid.NewGuid.ToString, "Secondary Documents", sel, GetType(SecDocTab))
                 AddHandler VaultTab.SelectionChanged, AddressOf dordaToLoader_SelectionChanged
                 dordaToLoader.AddTab(VaultTab)
             Next
@@ -452,7 +450,6 @@ Public Class Main
     ''' their BOM children. Duplicate ids are removed later in GetDesignVizAssoc.
     ''' </summary>
     Public Function GetSecDocs(ByVal ents() As Item, ByVal SDC As SDCollector, Optional ByVal activeOnly As Boolean = True) As List(Of File)
-        Dim secDocs = New List(Of File)
         Dim ids As New List(Of Long)
         ents.ToList.ForEach(Sub(it) dordaToLoader.VaultUtils.GetItemFileIds(it.Id).ForEach(Sub(id) ids.Add(id)))
         If SDC.Recurce Then
@@ -466,8 +463,7 @@ Public Class Main
             End If
         End If
         Dim fls = dordaToLoader.VaultUtils.Connection.WebServiceManager.DocumentService.GetFilesByIds(ids.ToArray)
-        secDocs = GetDesignVizAssoc(fls.ToList, SDC, activeOnly)
-        Return secDocs
+        Return GetDesignVizAssoc(fls.ToList, SDC, activeOnly)
     End Function
 
     ''' <summary>
@@ -540,9 +536,8 @@ Public Class Main
     Private Sub RemoveDuplicates(ByRef fls As List(Of File))
         Dim dupl As New List(Of Long)
         For Each f As File In fls
-            Dim fId As Double = f.Id
-            If fls.Where(Function(fl) fl.Id = fId).Count - 1 <> dupl.Where(Function(i) i = fId).Count Then
-                dupl.Add(CLng(fId))
+            If fls.Where(Function(fl) fl.Id = f.Id).Count - 1 <> dupl.Where(Function(i) i = f.Id).Count Then
+                dupl.Add(f.Id)
             End If
         Next
         For Each d In dupl
@@ -716,7 +711,6 @@ Public Class Main
         For Each sdc In Settings.SDCollectors
             Dim subMenuItem As New ToolStripMenuItem(sdc.DisplayName) With {.Image = Image.FromFile(IO.Path.Combine(_PlugInConfigFileCentralPath, sdc.IconName)), .Name = _tab.Name & "." & sdc.DisplayName}
             AddHandler subMenuItem.Click, Sub()
-                                              Dim selSecDoc = New List(Of String)
                                               Dim refx As New List(Of VaultEntity)
                                               If TypeOf _tab Is EF.Vault.Common.TabPage Then
                                                   If CType(_tab, EF.Vault.Common.TabPage).ListView.NothingSelected Then Exit Sub
@@ -760,7 +754,6 @@ Public Class Main
             If sdc.EnableCommandForEntitys.Any(Function(e) e = VaultEntityType.Item) Then
                 Dim subMenuItem As New ToolStripMenuItem(sdc.DisplayName) With {.Image = Image.FromFile(IO.Path.Combine(_PlugInConfigFileCentralPath, sdc.IconName)), .Name = _tab.Name & "." & sdc.DisplayName}
                 AddHandler subMenuItem.Click, Sub()
-                                                  Dim selSecDoc = New List(Of String)
                                                   Dim refx As New List(Of VaultEntity)
                                                   If TypeOf _tab Is EF.Vault.Common.TabPage Then
                                                       If CType(_tab, EF.Vault.Common.TabPage).ListView.NothingSelected Then Exit Sub
