@@ -68,7 +68,7 @@ Public Class Main
                 Dim sel = dordaTo.Vault.Common.Utils.ConvertEntity(entity)
                 ' Only the control type is handed over; the host creates the controls.
                 Dim VaultTab As New DetailPaneTab(Guid.NewGuid.ToString, "Secondary Documents", sel, GetType(SecDocTab))
-                AddHandler VaultTab.SelectionChanged, AddressOf dordaToLoader_SelectionChanged
+                AddHandler VaultTab.SelectionChanged, AddressOf VaultTab_SelectionChanged
                 dordaToLoader.AddTab(VaultTab)
             Next
 
@@ -89,18 +89,18 @@ Public Class Main
         Next
     End Sub
 
-    Private Sub AddSecDocButton(ByVal SecDocCopyer As SDCollector, ByVal commandSite As CommandSite)
-        Dim cmdItem As New CommandItem(Guid.NewGuid().ToString(), SecDocCopyer.DisplayName)
+    Private Sub AddSecDocButton(ByVal secDocCollector As SDCollector, ByVal commandSite As CommandSite)
+        Dim cmdItem As New CommandItem(Guid.NewGuid().ToString(), secDocCollector.DisplayName)
         ' CopySecDocs finds the collector by this Description, so a DisplayName must be unique
         ' among the collectors enabled for an entity type.
-        cmdItem.Description = SecDocCopyer.DisplayName
-        cmdItem.Hint = SecDocCopyer.DisplayName
+        cmdItem.Description = secDocCollector.DisplayName
+        cmdItem.Hint = secDocCollector.DisplayName
         ' The icon is loaded before the entity check, so a missing icon file throws and stops
         ' Activate, even for a site where the command would be skipped.
-        cmdItem.Image = Image.FromFile(IO.Path.Combine(dordaToLoader.PlugInConfigFileCentralPath, SecDocCopyer.IconName))
-        cmdItem.MultiSelectEnabled = SecDocCopyer.MultiSelectEnabled
+        cmdItem.Image = Image.FromFile(IO.Path.Combine(dordaToLoader.PlugInConfigFileCentralPath, secDocCollector.IconName))
+        cmdItem.MultiSelectEnabled = secDocCollector.MultiSelectEnabled
         Dim sels As New List(Of SelectionTypeId)
-        For Each sel In SecDocCopyer.EnableCommandForEntitys
+        For Each sel In secDocCollector.EnableCommandForEntitys
             ' Compares the site's entity class id with the configured entity name, ignoring
             ' case.
             If commandSite.Location.EntityClassId.ToUpper = sel.ToString.ToUpper Then sels.Add(dordaTo.Vault.Common.Utils.ConvertEntity(sel))
@@ -166,7 +166,7 @@ Public Class Main
             Dim selSecDoc = New List(Of File)
 
             'Get selection type and Entitys and parse output
-            Dim secDocs = New List(Of VaultEntity)
+            Dim selectedEnts = New List(Of VaultEntity)
             ' Must be set before GetSecDocs, because the File overload reads it to decide
             ' whether to recurse.
             currentEnvironment = e.Context.CurrentSelectionSet.First().TypeId
@@ -174,38 +174,38 @@ Public Class Main
             If e.Context.CurrentSelectionSet.First().TypeId = SelectionTypeId.File Then
                 ' File selection ids are master ids, so the latest versions are fetched.
                 Dim files = dordaToLoader.VaultUtils.Connection.WebServiceManager.DocumentService.GetLatestFilesByMasterIds((From i In e.Context.CurrentSelectionSet Select i.Id).ToArray)
-                files.ToList.ForEach(Sub(et) secDocs.Add(New VaultEntity(dordaToLoader.VaultUtils, et)))
-                RaiseEvent OnSecDocCollectPre(sdc, secDocs.ToArray)
+                files.ToList.ForEach(Sub(et) selectedEnts.Add(New VaultEntity(dordaToLoader.VaultUtils, et)))
+                RaiseEvent OnSecDocCollectPre(sdc, selectedEnts.ToArray)
                 ' Deleting passes activeOnly as False, so associations whose parent is not one
                 ' of the given file versions are kept. Copying keeps only those of the given
                 ' versions.
                 selSecDoc = GetSecDocs(files.ToArray, sdc, Not sdc.Delete)
             ElseIf e.Context.CurrentSelectionSet.First().TypeId = SelectionTypeId.Item Then
                 Dim items = dordaToLoader.VaultUtils.Connection.WebServiceManager.ItemService.GetItemsByIds((From s In e.Context.CurrentSelectionSet Select s.Id).ToArray)
-                items.ToList.ForEach(Sub(et) secDocs.Add(New VaultEntity(dordaToLoader.VaultUtils, et)))
-                RaiseEvent OnSecDocCollectPre(sdc, secDocs.ToArray)
+                items.ToList.ForEach(Sub(et) selectedEnts.Add(New VaultEntity(dordaToLoader.VaultUtils, et)))
+                RaiseEvent OnSecDocCollectPre(sdc, selectedEnts.ToArray)
                 selSecDoc = GetSecDocs(items.ToArray, sdc, Not sdc.Delete)
             ElseIf e.Context.CurrentSelectionSet.First().TypeId = SelectionTypeId.Folder Then
                 Dim folders = dordaToLoader.VaultUtils.Connection.WebServiceManager.DocumentService.GetFoldersByIds((From i In e.Context.CurrentSelectionSet Select i.Id).ToArray)
-                folders.ToList.ForEach(Sub(et) secDocs.Add(New VaultEntity(dordaToLoader.VaultUtils, et)))
-                RaiseEvent OnSecDocCollectPre(sdc, secDocs.ToArray)
+                folders.ToList.ForEach(Sub(et) selectedEnts.Add(New VaultEntity(dordaToLoader.VaultUtils, et)))
+                RaiseEvent OnSecDocCollectPre(sdc, selectedEnts.ToArray)
                 selSecDoc = GetSecDocs(folders.ToArray, sdc, Not sdc.Delete)
             End If
 
             If Not sdc.Delete Then
-                Dim pdfReportList As List(Of String)
+                Dim secDocsPhysical As List(Of String)
                 ' Nothing is passed for the physical paths because nothing has been downloaded
                 ' yet. The parameters are ByRef, so a handler can replace selSecDoc before it
                 ' is downloaded.
                 RaiseEvent OnSecDocCollect(sdc, selSecDoc, Nothing, BeforeOrAfter.Before)
-                pdfReportList = DownloadSecDocs(selSecDoc.ToArray, sdc, e.Context.CurrentSelectionSet)
-                RaiseEvent OnSecDocCollect(sdc, selSecDoc, pdfReportList, BeforeOrAfter.After)
+                secDocsPhysical = DownloadSecDocs(selSecDoc.ToArray, sdc, e.Context.CurrentSelectionSet)
+                RaiseEvent OnSecDocCollect(sdc, selSecDoc, secDocsPhysical, BeforeOrAfter.After)
             Else
                 delegSD.Invoke(selSecDoc)
             End If
             ' Raised after both the copy path and the delete path. It is not raised when an
             ' exception was caught.
-            RaiseEvent OnSecDocCollectPost(sdc, secDocs.ToArray)
+            RaiseEvent OnSecDocCollectPost(sdc, selectedEnts.ToArray)
         Catch ex As Exception
             Autodesk.DataManagement.Client.Framework.Forms.Library.ShowError(ex, ToString)
         End Try
@@ -237,13 +237,12 @@ Public Class Main
                     If SecDocParentsBySecDoc.Any Then
 
                         If dordaToLoader.VaultUtils.ValidatePropertyConditions(SecDocParentsBySecDoc.First, SDCNamer.ParentPropertyConditionLists) Then
-                            Dim vaultBomEnt As New VaultEntity(dordaToLoader.VaultUtils, SecDocParentsBySecDoc.First)
-                            Dim vaultParent = sdp
+                            Dim parentEnt As New VaultEntity(dordaToLoader.VaultUtils, SecDocParentsBySecDoc.First)
                             Dim TargetFolder As String = String.Empty
                             ' An empty Target keeps the file in the folder it was downloaded
                             ' to.
                             If String.IsNullOrWhiteSpace(SDCNamer.Target) Then
-                                TargetFolder = IO.Path.GetDirectoryName(vaultParent)
+                                TargetFolder = IO.Path.GetDirectoryName(sdp)
                             Else
                                 TargetFolder = SDCNamer.Target
                             End If
@@ -251,16 +250,16 @@ Public Class Main
                             ' TargetFolder by plain string concatenation, so the vault folder
                             ' structure is mirrored under the target.
                             If SDCNamer.DFStruct Then
-                                Dim vaultParentFolderPath As String = Replace(vaultBomEnt.VaultFullName, "$", "")
+                                Dim vaultParentFolderPath As String = Replace(parentEnt.VaultFullName, "$", "")
                                 vaultParentFolderPath = IO.Path.GetDirectoryName(vaultParentFolderPath)
                                 TargetFolder &= vaultParentFolderPath
                             End If
-                            Dim targetPath As String = dordaTo.EF.Vault.Common.Utils.GetFileNameByNameSchema(dordaToLoader.VaultUtils, SDCNamer.NSchema, vaultParent, vaultBomEnt, TargetFolder)
+                            Dim targetPath As String = dordaTo.EF.Vault.Common.Utils.GetFileNameByNameSchema(dordaToLoader.VaultUtils, SDCNamer.NSchema, sdp, parentEnt, TargetFolder)
 
-                            dordaTo.Common.Misc.MoveFileToTargetFolder(vaultParent, targetPath)
+                            dordaTo.Common.Misc.MoveFileToTargetFolder(sdp, targetPath)
                             SecDocsRenamed(targetPath.ToUpper) = viz
 
-                            secDocsPhysical.RemoveAll(Function(s) s.ToUpper = vaultParent.ToUpper)
+                            secDocsPhysical.RemoveAll(Function(s) s.ToUpper = sdp.ToUpper)
                             secDocsPhysical.Add(targetPath)
                         End If
                     End If
@@ -293,7 +292,7 @@ Public Class Main
                     Dim SecDocParentsBySecDoc = dordaToLoader.VaultUtils.GetParentsBySecDoc(SDW_Viz, False)
                     If SecDocParentsBySecDoc.Any Then
                         If dordaToLoader.VaultUtils.ValidatePropertyConditions(SecDocParentsBySecDoc.First, sdw.ParentPropertyConditionLists) Then
-                            Dim vaultBomEnt As New VaultEntity(dordaToLoader.VaultUtils, SecDocParentsBySecDoc.First)
+                            Dim parentEnt As New VaultEntity(dordaToLoader.VaultUtils, SecDocParentsBySecDoc.First)
 
                             ' All watermark settings are assigned right before each write, so
                             ' values from a previous watermarker do not carry over.
@@ -304,7 +303,7 @@ Public Class Main
                             PDFWaterMarker.Opacity = sdw.Opacity
                             PDFWaterMarker.Angle = sdw.Angle
 
-                            Dim targetPath As String = dordaTo.EF.Vault.Common.Utils.GetFileNameByNameSchema(dordaToLoader.VaultUtils, sdw.NSchema, sdp, vaultBomEnt, Nothing)
+                            Dim targetPath As String = dordaTo.EF.Vault.Common.Utils.GetFileNameByNameSchema(dordaToLoader.VaultUtils, sdw.NSchema, sdp, parentEnt, Nothing)
                             ' Clears attributes such as read-only so WriteAllBytes can
                             ' overwrite the downloaded file.
                             IO.File.SetAttributes(sdp, IO.FileAttributes.Normal)
@@ -453,10 +452,10 @@ Public Class Main
         Dim ids As New List(Of Long)
         ents.ToList.ForEach(Sub(it) dordaToLoader.VaultUtils.GetItemFileIds(it.Id).ForEach(Sub(id) ids.Add(id)))
         If SDC.Recurce Then
-            Dim itabs = dordaToLoader.VaultUtils.Connection.WebServiceManager.ItemService.GetItemBOMAssociationsByItemIds((From ent In ents Select ent.Id).ToArray, True)
-            If Not itabs Is Nothing Then
-                For Each itab In itabs
-                    For Each fileId In dordaToLoader.VaultUtils.GetItemFileIds(itab.CldItemID)
+            Dim bomAssocs = dordaToLoader.VaultUtils.Connection.WebServiceManager.ItemService.GetItemBOMAssociationsByItemIds((From ent In ents Select ent.Id).ToArray, True)
+            If Not bomAssocs Is Nothing Then
+                For Each bomAssoc In bomAssocs
+                    For Each fileId In dordaToLoader.VaultUtils.GetItemFileIds(bomAssoc.CldItemID)
                         ids.Add(fileId)
                     Next
                 Next
@@ -499,22 +498,22 @@ Public Class Main
                 RemoveDuplicates(SecDocParentsBySecDoc)
                 Dim SDParents = EF.Vault.Common.Performance.ValidatePropertyConditions(dordaToLoader.VaultUtils, SecDocParentsBySecDoc.ToArray, SDC.ParentPropertyConditionLists, True)
 
-                Dim ent2 As New List(Of File)
+                Dim secDocCandidates As New List(Of File)
 
                 If SDC.IncludeAttachments Then
 
                     ' Attachments are added without the parent check, but still pass through
                     ' the SD property conditions below.
-                    ent2.AddRange(FR.DependenciesAttachments)
-                    ent2.AddRange(FR.RelatedsAttachments)
+                    secDocCandidates.AddRange(FR.DependenciesAttachments)
+                    secDocCandidates.AddRange(FR.RelatedsAttachments)
 
                 End If
 
                 ' Keeps only associations whose parent passed the parent conditions, matched
                 ' by master id.
                 RelAssocs.RemoveAll(Function(d) Not SDParents.Any(Function(p) CType(p.Key.Ent, File).MasterId = d.ParFile.MasterId))
-                ent2.AddRange((From d In RelAssocs Select d.CldFile).ToArray)
-                Dim dVizs = EF.Vault.Common.Performance.ValidatePropertyConditions(dordaToLoader.VaultUtils, ent2.ToArray, SDC.SDPropertyConditionLists, True)
+                secDocCandidates.AddRange((From d In RelAssocs Select d.CldFile).ToArray)
+                Dim dVizs = EF.Vault.Common.Performance.ValidatePropertyConditions(dordaToLoader.VaultUtils, secDocCandidates.ToArray, SDC.SDPropertyConditionLists, True)
                 Dim dFiles = (From d In dVizs.Keys Select CType(d.Ent, File)).ToList
 
                 RaiseEvent OnSecDocCollectFileRecurce(SDC, dFiles, FR, BeforeOrAfter.After)
@@ -552,37 +551,37 @@ Public Class Main
     ''' takes the direct path here, because currentEnvironment is Folder.
     ''' </summary>
     Private Function GetSecDocs(ByVal ents() As Folder, ByVal SDC As SDCollector, Optional ByVal activeOnly As Boolean = True) As List(Of File)
-        Dim ents2 As New List(Of File)
+        Dim folderFiles As New List(Of File)
         Dim ids As New List(Of Long)
         ents.ToList.ForEach(Sub(e) ids.Add(e.Id))
         If SDC.Recurce Then
-            Dim folderIds = dordaToLoader.VaultUtils.Connection.WebServiceManager.DocumentService.GetFoldersByParentIds(ids.ToArray, True)
-            If Not folderIds Is Nothing Then
-                folderIds.ToList.ForEach(Sub(e)
-                                             If Not e.Folders Is Nothing Then
-                                                 e.Folders.ToList.ForEach(Sub(fid)
-                                                                              ids.Add(fid.Id)
-                                                                          End Sub)
-                                             End If
-                                         End Sub)
+            Dim subFolders = dordaToLoader.VaultUtils.Connection.WebServiceManager.DocumentService.GetFoldersByParentIds(ids.ToArray, True)
+            If Not subFolders Is Nothing Then
+                subFolders.ToList.ForEach(Sub(e)
+                                              If Not e.Folders Is Nothing Then
+                                                  e.Folders.ToList.ForEach(Sub(subFolder)
+                                                                               ids.Add(subFolder.Id)
+                                                                           End Sub)
+                                              End If
+                                          End Sub)
             End If
         End If
         Dim fls = dordaToLoader.VaultUtils.Connection.WebServiceManager.DocumentService.GetLatestFilesByFolderIds(ids.ToArray, False)
         If Not fls Is Nothing Then
             fls.ToList.ForEach(Sub(fa)
                                    If Not fa.Files Is Nothing Then
-                                       ents2.AddRange(fa.Files)
+                                       folderFiles.AddRange(fa.Files)
                                    End If
                                End Sub)
         End If
         If SDC.IncludeLinks Then
             Dim lnks = dordaToLoader.VaultUtils.Connection.WebServiceManager.DocumentService.GetLinksByParentIds(ids.ToArray, {VaultEntityType.File.ToString})
             If Not lnks Is Nothing Then
-                Dim fiz = dordaToLoader.VaultUtils.Connection.WebServiceManager.DocumentService.GetFilesByIds((From l In lnks Select l.ToEntId).ToArray)
-                ents2.AddRange(fiz)
+                Dim linkedFiles = dordaToLoader.VaultUtils.Connection.WebServiceManager.DocumentService.GetFilesByIds((From l In lnks Select l.ToEntId).ToArray)
+                folderFiles.AddRange(linkedFiles)
             End If
         End If
-        Return GetSecDocs(ents2.ToArray, SDC, activeOnly)
+        Return GetSecDocs(folderFiles.ToArray, SDC, activeOnly)
     End Function
 
     ''' <summary>
@@ -645,7 +644,7 @@ Public Class Main
     ''' <summary>
     ''' Handles only File and Item selections. Any other selection leaves the list as it was.
     ''' </summary>
-    Private Sub dordaToLoader_SelectionChanged(ByVal sender As Object, ByVal e As SelectionChangedEventArgs)
+    Private Sub VaultTab_SelectionChanged(ByVal sender As Object, ByVal e As SelectionChangedEventArgs)
 
         Try
             If Not e.Context.SelectedObject Is Nothing Then
@@ -665,35 +664,35 @@ Public Class Main
                     If (e.Context.SelectedObject.TypeId = SelectionTypeId.File) Then
                         ' The selection id is a master id, so the latest version is shown.
                         Dim result As File = dordaToLoader.VaultUtils.Connection.WebServiceManager.DocumentService.GetLatestFileByMasterId(e.Context.SelectedObject.Id)
-                        Dim res2 As List(Of File)
+                        Dim secDocs As List(Of File)
                         ' ShowAllVersions passes False and then removes duplicates, because
                         ' several versions can yield the same file.
                         If Settings.SDTab.ShowAllVersions Then
-                            res2 = dordaToLoader.VaultUtils.GetDesignVizAssoc(result, False, Settings.SDTab.IncludeAttachments).ToList
-                            EF.Vault.Common.Utils.RemoveDuplicates(res2)
+                            secDocs = dordaToLoader.VaultUtils.GetDesignVizAssoc(result, False, Settings.SDTab.IncludeAttachments).ToList
+                            EF.Vault.Common.Utils.RemoveDuplicates(secDocs)
                         Else
-                            res2 = dordaToLoader.VaultUtils.GetDesignVizAssoc(result, True, Settings.SDTab.IncludeAttachments).ToList
+                            secDocs = dordaToLoader.VaultUtils.GetDesignVizAssoc(result, True, Settings.SDTab.IncludeAttachments).ToList
                         End If
-                        Dim res2prop = EF.Vault.Common.Performance.ValidatePropertyConditions(dordaToLoader.VaultUtils, res2.ToArray, Settings.SDTab.SDPropertyConditionLists, True)
+                        Dim secDocsPassing = EF.Vault.Common.Performance.ValidatePropertyConditions(dordaToLoader.VaultUtils, secDocs.ToArray, Settings.SDTab.SDPropertyConditionLists, True)
 
-                        SecDocTab.ListView.AddItems((From kvp In res2prop Select CType(kvp.Key.Ent, File)).ToArray)
+                        SecDocTab.ListView.AddItems((From kvp In secDocsPassing Select CType(kvp.Key.Ent, File)).ToArray)
                     End If
                     If (e.Context.SelectedObject.TypeId = SelectionTypeId.Item) Then
 
-                        Dim fids As New List(Of File)
+                        Dim itemFiles As New List(Of File)
                         Dim ids = dordaToLoader.VaultUtils.GetItemFileIds(e.Context.SelectedObject.Id)
                         If ids.Any Then
                             Dim result As File() = dordaToLoader.VaultUtils.Connection.WebServiceManager.DocumentService.GetLatestFilesByIds(ids.ToArray)
-                            fids.AddRange(result)
+                            itemFiles.AddRange(result)
                         End If
 
-                        Dim res2 As New List(Of File)
+                        Dim secDocs As New List(Of File)
                         ' Item selections always use active associations, whatever
                         ' ShowAllVersions is.
-                        fids.ForEach(Sub(f) res2.AddRange(dordaToLoader.VaultUtils.GetDesignVizAssoc(f, True, Settings.SDTab.IncludeAttachments).ToArray))
-                        Dim res3prop = EF.Vault.Common.Performance.ValidatePropertyConditions(dordaToLoader.VaultUtils, res2.ToArray, Settings.SDTab.SDPropertyConditionLists, True)
+                        itemFiles.ForEach(Sub(f) secDocs.AddRange(dordaToLoader.VaultUtils.GetDesignVizAssoc(f, True, Settings.SDTab.IncludeAttachments).ToArray))
+                        Dim secDocsPassing = EF.Vault.Common.Performance.ValidatePropertyConditions(dordaToLoader.VaultUtils, secDocs.ToArray, Settings.SDTab.SDPropertyConditionLists, True)
 
-                        SecDocTab.ListView.AddItems((From kvp In res3prop Select CType(kvp.Key.Ent, File)).ToArray)
+                        SecDocTab.ListView.AddItems((From kvp In secDocsPassing Select CType(kvp.Key.Ent, File)).ToArray)
                     End If
                 End If
             End If
@@ -711,17 +710,17 @@ Public Class Main
         For Each sdc In Settings.SDCollectors
             Dim subMenuItem As New ToolStripMenuItem(sdc.DisplayName) With {.Image = Image.FromFile(IO.Path.Combine(_PlugInConfigFileCentralPath, sdc.IconName)), .Name = _tab.Name & "." & sdc.DisplayName}
             AddHandler subMenuItem.Click, Sub()
-                                              Dim refx As New List(Of VaultEntity)
+                                              Dim selectedEnts As New List(Of VaultEntity)
                                               If TypeOf _tab Is EF.Vault.Common.TabPage Then
                                                   If CType(_tab, EF.Vault.Common.TabPage).ListView.NothingSelected Then Exit Sub
                                                   For Each rel As ListViewItem In CType(_tab, EF.Vault.Common.TabPage).ListView.SelectedItems
-                                                      refx.Add(CType(rel.Tag, VaultEntity))
+                                                      selectedEnts.Add(CType(rel.Tag, VaultEntity))
                                                   Next
                                               End If
                                               If TypeOf _tab Is dordaTo.EF.Vault.Common.Misc.TabPage Then
                                                   If CType(_tab, dordaTo.EF.Vault.Common.Misc.TabPage).ListView.NothingSelected Then Exit Sub
                                                   For Each rel As ListViewItem In CType(_tab, dordaTo.EF.Vault.Common.Misc.TabPage).ListView.SelectedItems
-                                                      refx.Add(CType(rel.Tag, VaultEntity))
+                                                      selectedEnts.Add(CType(rel.Tag, VaultEntity))
                                                   Next
                                               End If
 
@@ -730,7 +729,7 @@ Public Class Main
                                               ' named after the first file.
                                               Try
                                                   currentEnvironment = SelectionTypeId.File
-                                                  Dim viz = GetSecDocs((From ent In refx Select CType(ent.Ent, File)).ToArray, sdc, True)
+                                                  Dim viz = GetSecDocs((From ent In selectedEnts Select CType(ent.Ent, File)).ToArray, sdc, True)
                                                   DownloadSecDocs(viz.ToArray, sdc, Nothing)
                                               Catch ex As Exception
                                                   Autodesk.DataManagement.Client.Framework.Forms.Library.ShowError(ex, ToString)
@@ -754,23 +753,23 @@ Public Class Main
             If sdc.EnableCommandForEntitys.Any(Function(e) e = VaultEntityType.Item) Then
                 Dim subMenuItem As New ToolStripMenuItem(sdc.DisplayName) With {.Image = Image.FromFile(IO.Path.Combine(_PlugInConfigFileCentralPath, sdc.IconName)), .Name = _tab.Name & "." & sdc.DisplayName}
                 AddHandler subMenuItem.Click, Sub()
-                                                  Dim refx As New List(Of VaultEntity)
+                                                  Dim selectedEnts As New List(Of VaultEntity)
                                                   If TypeOf _tab Is EF.Vault.Common.TabPage Then
                                                       If CType(_tab, EF.Vault.Common.TabPage).ListView.NothingSelected Then Exit Sub
                                                       For Each rel As ListViewItem In CType(_tab, EF.Vault.Common.TabPage).ListView.SelectedItems
-                                                          refx.Add(CType(rel.Tag, VaultEntity))
+                                                          selectedEnts.Add(CType(rel.Tag, VaultEntity))
                                                       Next
                                                   End If
                                                   If TypeOf _tab Is dordaTo.EF.Vault.Common.Misc.TabPage Then
                                                       If CType(_tab, dordaTo.EF.Vault.Common.Misc.TabPage).ListView.NothingSelected Then Exit Sub
                                                       For Each rel As ListViewItem In CType(_tab, dordaTo.EF.Vault.Common.Misc.TabPage).ListView.SelectedItems
-                                                          refx.Add(CType(rel.Tag, VaultEntity))
+                                                          selectedEnts.Add(CType(rel.Tag, VaultEntity))
                                                       Next
                                                   End If
 
                                                   Try
                                                       currentEnvironment = SelectionTypeId.Item
-                                                      Dim viz = GetSecDocs((From ent In refx Select CType(ent.Ent, Item)).ToArray, sdc, True)
+                                                      Dim viz = GetSecDocs((From ent In selectedEnts Select CType(ent.Ent, Item)).ToArray, sdc, True)
                                                       DownloadSecDocs(viz.ToArray, sdc, Nothing)
                                                   Catch ex As Exception
                                                       Autodesk.DataManagement.Client.Framework.Forms.Library.ShowError(ex, ToString)

@@ -59,10 +59,10 @@ Public Class frmSDNamer
                 txtPrefix.Text = SDNamer.Prefix
                 ' Copied first because setting Checked below fires the checkbox handler, which
                 ' edits SDNamer.SDExtensions while this loop runs.
-                Dim lstS As New List(Of Extension)
-                lstS.AddRange(SDNamer.SDExtensions)
+                Dim namerExtensions As New List(Of Extension)
+                namerExtensions.AddRange(SDNamer.SDExtensions)
                 For Each cntrl In GroupBox.Controls
-                    If lstS.Any(Function(e) e.Extension = cntrl.Text) Then
+                    If namerExtensions.Any(Function(e) e.Extension = cntrl.Text) Then
                         CType(cntrl, CheckBox).Checked = True
                     Else
                         CType(cntrl, CheckBox).Checked = False
