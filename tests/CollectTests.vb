@@ -2,7 +2,7 @@ Imports Autodesk.Connectivity.Explorer.Extensibility
 Imports Autodesk.Connectivity.WebServices
 Imports dordaTo.Vault.Common.Enums
 
-''' <summary>J2-J4: a collector's command run on files, items and folders of the sample vault.</summary>
+''' <summary>A collector's command run on files, items and folders of the sample vault.</summary>
 Public Class CollectTests
     Private Function Collect(sdc As SDCollector, ParamArray selection As ISelection()) As String()
         Dim loader = TestHost.Start(sdc)
@@ -18,27 +18,27 @@ Public Class CollectTests
     End Function
 
     <Test>
-    Public Sub J2_Files_VisualizationsOfTheSelectedVersionOnly()
+    Public Sub Files_VisualizationsOfTheSelectedVersionOnly()
         Assert.That(Collect(TestHost.Collector("Collect"), TestHost.FileSel(100, "Frame.iam")), [Is].EqualTo({"Frame.pdf"}))
         Assert.That(IO.File.ReadAllText(Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, "Frame.pdf")), Does.Contain("Rev B"))
     End Sub
 
     <Test>
-    Public Sub J2_Files_IncludeAttachments()
+    Public Sub Files_IncludeAttachments()
         Dim sdc = TestHost.Collector("Collect")
         sdc.IncludeAttachments = True
         Assert.That(Collect(sdc, TestHost.FileSel(100, "Frame.iam")), [Is].EqualTo({"Frame.pdf", "Frame-Notes.txt"}))
     End Sub
 
     <Test>
-    Public Sub J2_Files_RecurceFollowsUsesAndWhereUsed()
+    Public Sub Files_RecurceFollowsUsesAndWhereUsed()
         Dim sdc = TestHost.Collector("Collect")
         sdc.Recurce = True
         Assert.That(Collect(sdc, TestHost.FileSel(100, "Frame.iam")), [Is].EqualTo({"Bracket.pdf", "Frame.pdf", "Frame-Drawing.pdf"}))
     End Sub
 
     <Test>
-    Public Sub J2_Files_ParentConditionsFilterTheParents()
+    Public Sub Files_ParentConditionsFilterTheParents()
         Dim sdc = TestHost.Collector("Collect")
         sdc.Recurce = True
         sdc.ParentPropertyConditionLists = TestHost.Conditions("Revision", "b")
@@ -46,7 +46,7 @@ Public Class CollectTests
     End Sub
 
     <Test>
-    Public Sub J2_Files_ConditionListsNeedAllOfOneList()
+    Public Sub Files_ConditionListsNeedAllOfOneList()
         Dim sdc = TestHost.Collector("Collect")
         sdc.Recurce = True
         sdc.SDPropertyConditionLists = TestHost.Conditions("File Extension", "pdf", "Name", "Bracket.pdf")
@@ -55,7 +55,7 @@ Public Class CollectTests
     End Sub
 
     <Test>
-    Public Sub J3_Items_LinkedFilesAndWithRecurceTheBomChildren()
+    Public Sub Items_LinkedFilesAndWithRecurceTheBomChildren()
         Dim sdc = TestHost.Collector("Collect")
         Dim frame = New Selection(1001, SelectionTypeId.Item, "FR-100")
         Assert.That(Collect(sdc, frame), [Is].EqualTo({"Frame.pdf"}))
@@ -64,7 +64,7 @@ Public Class CollectTests
     End Sub
 
     <Test>
-    Public Sub J4_Folders_LatestFilesSubfoldersAndLinks()
+    Public Sub Folders_LatestFilesSubfoldersAndLinks()
         Dim sdc = TestHost.Collector("Collect")
         Dim designs = New Selection(2, SelectionTypeId.Folder, "$/Designs")
         Dim projects = New Selection(4, SelectionTypeId.Folder, "$/Projects")

@@ -5,7 +5,7 @@ Imports dordaTo.Vault.Common
 Imports dordaTo.Vault.Common.Entitys
 Imports dordaTo.Vault.Common.Enums
 
-''' <summary>J1 and J11-J14: what the plug-in registers with its host and with the EF views, and its sub plug-ins.</summary>
+''' <summary>What the plug-in registers with its host and with the EF views, and its sub plug-ins.</summary>
 Public Class HostTests
     Private Shared Function Settings(ParamArray collectors As SDCollector()) As Settings
         Dim s As New Settings
@@ -40,7 +40,7 @@ Public Class HostTests
     End Function
 
     <Test>
-    Public Sub J1_Activate_RegistersASiteForEachTypeWithItsCollectorsAndTheTabs()
+    Public Sub Activate_RegistersASiteForEachTypeWithItsCollectorsAndTheTabs()
         Dim loader = Started(Settings(TestHost.Collector("Files", VaultEntityType.File), TestHost.Collector("All"), TestHost.Collector("Items", VaultEntityType.Item)))
         Assert.That(loader.Sites.Select(Function(s) s.Location.EntityClassId & ":" & String.Join(",", s.CommandItems.Select(Function(c) c.Label))),
                     [Is].EqualTo({"File:Files,All", "Item:All,Items", "Folder:All"}))
@@ -50,7 +50,7 @@ Public Class HostTests
     End Sub
 
     <Test>
-    Public Sub J1_Activate_MissingDependencyOrSettingsShowsTheErrorAndRegistersNothing()
+    Public Sub Activate_MissingDependencyOrSettingsShowsTheErrorAndRegistersNothing()
         Dim noITextSharp = TestHost.NewFolder
         For Each dll In {"dordaTo.Vault.Explorer.PlugIn.SecDocManager.dll", "dordaTo.PDF.Common.dll"}
             IO.File.Copy(Path.Combine(TestHost.PlugInFolder, dll), Path.Combine(noITextSharp, dll))
@@ -67,7 +67,7 @@ Public Class HostTests
     End Sub
 
     <Test>
-    Public Sub J11_Tab_ListsTheSecondaryDocumentsOfTheSelectedFileOrItem()
+    Public Sub Tab_ListsTheSecondaryDocumentsOfTheSelectedFileOrItem()
         Dim s = Settings()
         s.SDTab.SDPropertyConditionLists = TestHost.Conditions("File Extension", "pdf")
         Dim loader = Started(s)
@@ -83,7 +83,7 @@ Public Class HostTests
     End Sub
 
     <Test>
-    Public Sub J12_ListViewMenus_FilePagesOfferAllItemPagesItemCollectors()
+    Public Sub ListViewMenus_FilePagesOfferAllItemPagesItemCollectors()
         Dim loader = Started(Settings(TestHost.Collector("All"), TestHost.Collector("Files", VaultEntityType.File)))
         Dim docs = loader.VaultUtils.Connection.WebServiceManager.DocumentService
         Dim efFiles = NewList(loader, docs.GetLatestFilesByMasterIds({100}))
@@ -119,7 +119,7 @@ Public Class HostTests
     End Sub
 
     <Test>
-    Public Sub J13_RelationTreeMenus_CollectForTheSelectedNode()
+    Public Sub RelationTreeMenus_CollectForTheSelectedNode()
         Dim loader = Started(Settings(TestHost.Collector("All"), TestHost.Collector("Files", VaultEntityType.File)))
         Dim uses As New TreeView, whereUsed As New TreeView, itemUses As New TreeView, itemWhereUsed As New TreeView
         Dim frame = loader.VaultUtils.Connection.WebServiceManager.DocumentService.GetLatestFileByMasterId(100)
@@ -137,7 +137,7 @@ Public Class HostTests
     End Sub
 
     <Test>
-    Public Sub J14_SubPlugIn_SeesEachStepOfOneCollect()
+    Public Sub SubPlugIn_SeesEachStepOfOneCollect()
         Dim loader = Started(Settings(TestHost.Collector("All")))
         RecordingPlugIn.Seen.Clear()
         Using New Answers

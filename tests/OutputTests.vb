@@ -3,7 +3,7 @@ Imports dordaTo.Common.Settings
 Imports dordaTo.PDF.Common
 Imports dordaTo.Vault.Common.Settings.SD
 
-''' <summary>J5-J10: the output steps of a collector run on the assembly Frame.iam of the sample vault.</summary>
+''' <summary>The output steps of a collector run on the assembly Frame.iam of the sample vault.</summary>
 Public Class OutputTests
     Private ReadOnly Temp As String = My.Computer.FileSystem.SpecialDirectories.Temp
 
@@ -17,7 +17,7 @@ Public Class OutputTests
     End Function
 
     <Test>
-    Public Sub J5_Delete_EachMasterOnceThenNothingLeft()
+    Public Sub Delete_EachMasterOnceThenNothingLeft()
         Dim sdc = TestHost.Collector("Delete")
         sdc.Delete = True
         Dim loader = TestHost.Start(sdc)
@@ -34,7 +34,7 @@ Public Class OutputTests
     End Sub
 
     <Test>
-    Public Sub J6_Watermark_StampsPdfsWithTheParentsSchemaText()
+    Public Sub Watermark_StampsPdfsWithTheParentsSchemaText()
         Dim sdc = TestHost.Collector("Stamp")
         sdc.IncludeAttachments = True
         Dim sdw As New SDWatermarker With {.NSchema = "{Part Number} Rev {Revision}"}
@@ -47,7 +47,7 @@ Public Class OutputTests
     End Sub
 
     <Test>
-    Public Sub J7_Rename_UnderTargetWithSchemaNameAndVaultFolders()
+    Public Sub Rename_UnderTargetWithSchemaNameAndVaultFolders()
         Dim target = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "sdm-tests", Guid.NewGuid.ToString("N"))
         Dim sdc = TestHost.Collector("Rename")
         sdc.Recurce = True
@@ -62,7 +62,7 @@ Public Class OutputTests
     End Sub
 
     <Test>
-    Public Sub J8_Ask_UserSetupWinsAndOnlyCheckedFormatsAreExported()
+    Public Sub Ask_UserSetupWinsAndOnlyCheckedFormatsAreExported()
         Dim sdc = TestHost.Collector("Ask")
         sdc.SDAsk = True
         sdc.IncludeAttachments = True
@@ -110,7 +110,7 @@ Public Class OutputTests
     End Sub
 
     <Test>
-    Public Sub J9_Zip_NamedAfterTheSelection()
+    Public Sub Zip_NamedAfterTheSelection()
         Dim sdc = TestHost.Collector("Zip")
         sdc.ZipIT = True
         Run(sdc)
@@ -120,7 +120,7 @@ Public Class OutputTests
     End Sub
 
     <Test>
-    Public Sub J10_Print_EveryFileAfterOkNoneAfterCancel()
+    Public Sub Print_EveryFileAfterOkNoneAfterCancel()
         Dim sdc = TestHost.Collector("Print")
         sdc.PrintIT = True
         sdc.PrintITPrinter = "Printer " & Guid.NewGuid.ToString
