@@ -702,6 +702,18 @@ Public Class Main
     End Sub
 
     ''' <summary>
+    ''' Collects and downloads for a menu click of the EF views, showing an error as the
+    ''' host's commands do. No selection is passed, so a zip is named after the first file.
+    ''' </summary>
+    Private Sub CollectAndDownload(ByVal collect As Func(Of List(Of File)), ByVal sdc As SDCollector)
+        Try
+            DownloadSecDocs(collect().ToArray, sdc, Nothing)
+        Catch ex As Exception
+            Autodesk.DataManagement.Client.Framework.Forms.Library.ShowError(ex, ToString)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Every collector is offered here, with no check of EnableCommandForEntitys. Each selected
     ''' row's Tag must be a VaultEntity whose Ent is a File.
     ''' </summary>
@@ -727,13 +739,8 @@ Public Class Main
                                               ' Set to File so Recurce follows file relations.
                                               ' Nothing is passed as the selection, so the zip is
                                               ' named after the first file.
-                                              Try
-                                                  currentEnvironment = SelectionTypeId.File
-                                                  Dim viz = GetSecDocs((From ent In selectedEnts Select CType(ent.Ent, File)).ToArray, sdc, True)
-                                                  DownloadSecDocs(viz.ToArray, sdc, Nothing)
-                                              Catch ex As Exception
-                                                  Autodesk.DataManagement.Client.Framework.Forms.Library.ShowError(ex, ToString)
-                                              End Try
+                                              currentEnvironment = SelectionTypeId.File
+                                              CollectAndDownload(Function() GetSecDocs((From ent In selectedEnts Select CType(ent.Ent, File)).ToArray, sdc, True), sdc)
                                           End Sub
 
             mainMenuItem.DropDownItems.Add(subMenuItem)
@@ -767,13 +774,8 @@ Public Class Main
                                                       Next
                                                   End If
 
-                                                  Try
-                                                      currentEnvironment = SelectionTypeId.Item
-                                                      Dim viz = GetSecDocs((From ent In selectedEnts Select CType(ent.Ent, Item)).ToArray, sdc, True)
-                                                      DownloadSecDocs(viz.ToArray, sdc, Nothing)
-                                                  Catch ex As Exception
-                                                      Autodesk.DataManagement.Client.Framework.Forms.Library.ShowError(ex, ToString)
-                                                  End Try
+                                                  currentEnvironment = SelectionTypeId.Item
+                                                  CollectAndDownload(Function() GetSecDocs((From ent In selectedEnts Select CType(ent.Ent, Item)).ToArray, sdc, True), sdc)
                                               End Sub
 
                 mainMenuItem.DropDownItems.Add(subMenuItem)
@@ -830,12 +832,7 @@ Public Class Main
                                                   ' The node is read at click time, and its Tag must
                                                   ' hold a File. The context menu is used as it is, so
                                                   ' it must already exist.
-                                                  Try
-                                                      Dim viz = GetSecDocs({CType(tv.SelectedNode.Tag, File)}, sdc, True)
-                                                      DownloadSecDocs(viz.ToArray, sdc, Nothing)
-                                                  Catch ex As Exception
-                                                      Autodesk.DataManagement.Client.Framework.Forms.Library.ShowError(ex, ToString)
-                                                  End Try
+                                                  CollectAndDownload(Function() GetSecDocs({CType(tv.SelectedNode.Tag, File)}, sdc, True), sdc)
                                               End Sub
 
                 mainMenuItem.DropDownItems.Add(subMenuItem)
@@ -884,12 +881,7 @@ Public Class Main
                 Dim subMenuItem As New ToolStripMenuItem(sdc.DisplayName) With {.Image = Image.FromFile(IO.Path.Combine(dordaToLoader.PlugInConfigFileCentralPath, sdc.IconName))}
                 AddHandler subMenuItem.Click, Sub(sender As Object, e As EventArgs)
                                                   currentEnvironment = SelectionTypeId.Item
-                                                  Try
-                                                      Dim viz = GetSecDocs({CType(tv.SelectedNode.Tag, Item)}, sdc, True)
-                                                      DownloadSecDocs(viz.ToArray, sdc, Nothing)
-                                                  Catch ex As Exception
-                                                      Autodesk.DataManagement.Client.Framework.Forms.Library.ShowError(ex, ToString)
-                                                  End Try
+                                                  CollectAndDownload(Function() GetSecDocs({CType(tv.SelectedNode.Tag, Item)}, sdc, True), sdc)
                                               End Sub
 
                 mainMenuItem.DropDownItems.Add(subMenuItem)
